@@ -178,7 +178,7 @@ Public Class SalesDocumentPrinter
             Next
             If Not ValidPrinterFound Then Throw New NoValidPrintersException()
         Catch ex As Exception
-            If Not ValidPrinterFound And i < printers.Length Then Throw
+            If Not ValidPrinterFound Then Throw
         End Try
 
         If ValidPrinterFound Then
