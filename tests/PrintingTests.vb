@@ -16,7 +16,7 @@ Public Class PrintingTests
     <InlineData(0)>
     Public Sub PrintSalesDocumentPrintsOnTheFirstValidPrinter(documentSourceTypeCode As Integer)
         ' EMF pages come from the server as their bytes in a UTF-16 string.
-        Dim page As String = If(documentSourceTypeCode = 0, Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes("page.emf")), SvgPage)
+        Dim page As String = If(documentSourceTypeCode = 0, Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes("Page.emf")), SvgPage)
         Dim jobsBefore As String() = CompletedJobs(PdfPrinter)
 
         Assert.Equal("", Print(page & Delimiter & page, "NoSuchPrinter" & Delimiter & PdfPrinter, documentSourceTypeCode))
