@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' Base class of the COM controls: answers the browser's IObjectSafety calls so that a web page may script them.
 ''' </summary>

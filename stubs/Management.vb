@@ -1,8 +1,5 @@
 ' Stand-in for WMI (System.Management), which is a Windows service: only the members the library calls.
 ' Only this machine is reachable; Win32_Printer holds one object per CUPS printer, read from `lpstat -p`.
-Imports System.Net
-Imports System.Runtime.InteropServices
-Imports System.Text.RegularExpressions
 
 Namespace Global.System.Management
 
@@ -55,15 +52,16 @@ Namespace Global.System.Management
     Public Class PropertyDataCollection
         Private ReadOnly _values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
-        Default Public Property Item(name As String) As PropertyData
+        Default Public ReadOnly Property Item(name As String) As PropertyData
             Get
                 If Not _values.ContainsKey(name) Then Throw New ManagementException("Not found: " & name)
                 Return New PropertyData With {.Value = _values(name)}
             End Get
-            Set(value As PropertyData)
-                _values(name) = value.Value
-            End Set
         End Property
+
+        Friend Sub Add(name As String, value As Object)
+            _values(name) = value
+        End Sub
     End Class
 
     Public Class ManagementObject
@@ -83,7 +81,7 @@ Namespace Global.System.Management
             Get
                 _scope.Connect()
                 Dim system As New PropertyDataCollection()
-                system("__SERVER") = New PropertyData With {.Value = Environment.MachineName}
+                system.Add("__SERVER", Environment.MachineName)
                 Return system
             End Get
         End Property
@@ -129,10 +127,10 @@ Namespace Global.System.Management
                     Dim found As Match = Regex.Match(line, "^printer (\S+) (disabled|now printing|is idle)")
                     If Not found.Success Then Continue For
                     Dim printer As New ManagementObject()
-                    printer.Properties("Name") = New PropertyData With {.Value = found.Groups(1).Value}
-                    printer.Properties("DeviceID") = New PropertyData With {.Value = found.Groups(1).Value}
+                    printer.Properties.Add("Name", found.Groups(1).Value)
+                    printer.Properties.Add("DeviceID", found.Groups(1).Value)
                     ' ExtendedPrinterStatus: 3 Idle, 4 Printing, 11 NotAvailable.
-                    printer.Properties("ExtendedPrinterStatus") = New PropertyData With {.Value = If(found.Groups(2).Value = "disabled", 11, If(found.Groups(2).Value = "now printing", 4, 3))}
+                    printer.Properties.Add("ExtendedPrinterStatus", If(found.Groups(2).Value = "disabled", 11, If(found.Groups(2).Value = "now printing", 4, 3)))
                     printers.Add(printer)
                 Next
                 process.WaitForExit()

@@ -1,5 +1,3 @@
-Imports Xunit
-
 ''' <summary>The controls as the page creates them by ProgId; the WMI jobs run on the stand-in here.</summary>
 Public Class ControlTests
     Private Const ProgIdPrefix As String = "Eltelix.AppFx.Programming.WebShellWorkstation."

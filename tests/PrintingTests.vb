@@ -1,5 +1,3 @@
-Imports Xunit
-
 ''' <summary>Jobs 5 and 6: printing on the cups-pdf printers that .ci/run adds.</summary>
 Public Class PrintingTests
     Private Const Delimiter As String = "|,|"
