@@ -164,12 +164,10 @@ Public Class SalesDocumentPrinter
 
     Private Sub PrintDocument(ByVal reportData() As String, ByVal paperSize As System.Drawing.Printing.PaperSize, ByVal margins As System.Drawing.Printing.Margins, ByVal landscape As Boolean, ByVal printers() As String, Optional ByVal documentSourceTypeCode As Integer = 0)
         Dim PrintSettings As New PrinterSettings
-        Dim i As Integer = 0
         Dim printerName As String
         Dim ValidPrinterFound As Boolean
         Try
             For Each printerName In printers
-                i += 1
                 If ValidPrinter(printerName) Then
                     PrintSettings.PrinterName = printerName
                     ValidPrinterFound = True
