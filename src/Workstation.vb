@@ -15,12 +15,14 @@ Public Class Workstation
         Verified
     End Enum
     Private _currentStatus As WorkstationStatusCode = WorkstationStatusCode.Undetermined
+    Private _statusLockObject As New Object()
 
     Public Function GetWorkstationStatus(ByVal machineName As String) As Byte
         _machineName = machineName
-        _currentStatus = WorkstationStatusCode.Undetermined
-
-        _timer = New System.Timers.Timer()
+        SyncLock _statusLockObject
+            _currentStatus = WorkstationStatusCode.Undetermined
+            _timer = New System.Timers.Timer()
+        End SyncLock
         _timer.Interval = TimeoutIntervalInMilliseconds
         _bgWorker = New Threading.Thread(AddressOf bgWorkerWork)
         _bgWorker.IsBackground = True
@@ -64,31 +66,39 @@ Public Class Workstation
     Private WithEvents _bgWorker As Threading.Thread
     Private WithEvents _timer As System.Timers.Timer
     Private Sub timer_Elapsed(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs) Handles _timer.Elapsed
-        _timer.Close()
-        _currentStatus = WorkstationStatusCode.WorkstationUnreachable
+        Dim timer As System.Timers.Timer = CType(sender, System.Timers.Timer)
+        timer.Close()
+        SetStatus(timer, WorkstationStatusCode.WorkstationUnreachable)
+    End Sub
+    ''' <summary>Sets the status for the call that made this timer, unless a later call has begun.</summary>
+    Private Sub SetStatus(ByVal timer As System.Timers.Timer, ByVal status As WorkstationStatusCode)
+        SyncLock _statusLockObject
+            If timer Is _timer Then _currentStatus = status
+        End SyncLock
     End Sub
     Private Sub bgWorkerWork()
+        Dim timer As System.Timers.Timer = _timer
         Dim oGetOptions As ObjectGetOptions = New ObjectGetOptions
         oGetOptions.Timeout = TimeSpan.FromSeconds(5)    'GetObject seems to ignore this.
 
         Try
-            _timer.Start()
+            timer.Start()
             Using oPrinter As ManagementObject = New ManagementObject("\\" & _machineName & "\root\cimv2", oGetOptions)
                 If (oPrinter Is Nothing OrElse oPrinter.SystemProperties Is Nothing) Then
-                    _currentStatus = WorkstationStatusCode.WorkstationUnreachable
+                    SetStatus(timer, WorkstationStatusCode.WorkstationUnreachable)
                 Else
-                    _currentStatus = WorkstationStatusCode.Verified
+                    SetStatus(timer, WorkstationStatusCode.Verified)
                 End If
             End Using
-            _timer.Stop()
+            timer.Stop()
         Catch wmiError As ManagementException
-            _currentStatus = WorkstationStatusCode.WorkstationUnreachable
+            SetStatus(timer, WorkstationStatusCode.WorkstationUnreachable)
         Catch comex As COMException
-            _currentStatus = WorkstationStatusCode.WorkstationUnreachable
+            SetStatus(timer, WorkstationStatusCode.WorkstationUnreachable)
         Catch unauthorized As UnauthorizedAccessException
-            _currentStatus = WorkstationStatusCode.PrinterUnreachable
+            SetStatus(timer, WorkstationStatusCode.PrinterUnreachable)
         End Try
-        _timer.Close()
+        timer.Close()
     End Sub
 
 End Class
