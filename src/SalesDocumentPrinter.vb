@@ -159,6 +159,7 @@ Public Class SalesDocumentPrinter
 
     Public Sub PrintSalesDocumentQueueAsync()
         Dim oThread As New Threading.Thread(AddressOf Me.PrintSalesDocumentQueue)
+        _isPrintingQueue = True
         oThread.Start()
     End Sub
 

@@ -43,6 +43,7 @@ Public Class PrintingTests
         Next
 
         _printer.PrintSalesDocumentQueueAsync()
+        Assert.True(_printer.IsPrintingQueue())
         Dim deadline As Date = Now.AddSeconds(60)
         Dim printed As Integer
         Do
