@@ -16,6 +16,7 @@ Public Class SalesDocumentPrinter
 
     Private _printQueue As New Queue(Of PrintInfo)
     Private _printingLockObject As New Object()
+    Private _documentLockObject As New Object()
     Private _isPrintingQueue As Boolean
 
     Private _pages As List(Of Image)
@@ -82,7 +83,10 @@ Public Class SalesDocumentPrinter
 
         Dim errorList As String = String.Empty
         Try
-            PrintDocument(pageList, paperSize, margins, landscape, printerList, documentSourceTypeCode)
+            'The queue's thread prints through here too, and a document's pages are kept in fields.
+            SyncLock _documentLockObject
+                PrintDocument(pageList, paperSize, margins, landscape, printerList, documentSourceTypeCode)
+            End SyncLock
         Catch ex As NoValidPrintersException
             'This exception should be handled slightly differently since the printHistory needs to be cleared.
             Try

@@ -39,19 +39,21 @@ Public Class PrintingTests
         _printer.AddToSalesDocumentQueue(850, 1100, "Letter", 50, 50, 50, 50, False, SvgPage, PdfPrinter, 1, "7", "Invoice 12", 1)
         _printer.ClearSalesDocumentQueue()
         For Each invoice As String In {"8", "9"}
-            _printer.AddToSalesDocumentQueue(850, 1100, "Letter", 50, 50, 50, 50, False, SvgPage, PdfPrinter, 1, invoice, "Invoice " & invoice, 1)
+            _printer.AddToSalesDocumentQueue(850, 1100, "Letter", 50, 50, 50, 50, False, SvgPage & Delimiter & SvgPage, PdfPrinter, 1, invoice, "Invoice " & invoice, 1)
         Next
 
         _printer.PrintSalesDocumentQueueAsync()
         Assert.True(_printer.IsPrintingQueue())
+        ' The page may print a document of its own while the queue prints.
+        Assert.Equal("", Print(SvgPage, PdfPrinter, 1))
         Dim deadline As Date = Now.AddSeconds(60)
-        Dim printed As Integer
+        Dim printed As String()
         Do
             Threading.Thread.Sleep(100)
-            printed = CompletedJobs(PdfPrinter).Except(jobsBefore).Count()
-        Loop While (printed < 2 OrElse _printer.IsPrintingQueue()) AndAlso Now < deadline
+            printed = CompletedJobs(PdfPrinter).Except(jobsBefore).ToArray()
+        Loop While (printed.Length < 3 OrElse _printer.IsPrintingQueue()) AndAlso Now < deadline
 
-        Assert.Equal(2, printed)
+        Assert.Equal({1, 2, 2}, printed.Select(AddressOf PagesOfJob).OrderBy(Function(pages) pages))
         Assert.False(_printer.IsPrintingQueue())
     End Sub
 End Class
