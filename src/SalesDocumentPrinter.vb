@@ -139,18 +139,26 @@ Public Class SalesDocumentPrinter
         printInfo.ReportName = reportName
         printInfo.documentSourceTypeCode = documentSourceTypeCode
 
-        _printQueue.Enqueue(printInfo)
+        SyncLock _printQueue
+            _printQueue.Enqueue(printInfo)
+        End SyncLock
     End Sub
 
     Public Sub ClearSalesDocumentQueue()
-        _printQueue.Clear()
+        SyncLock _printQueue
+            _printQueue.Clear()
+        End SyncLock
     End Sub
 
     Private Sub PrintSalesDocumentQueue()
         SyncLock _printingLockObject
             _isPrintingQueue = True
             While _printQueue.Count > 0
-                Dim printInfo As PrintInfo = _printQueue.Dequeue()
+                Dim printInfo As PrintInfo
+                SyncLock _printQueue
+                    If _printQueue.Count = 0 Then Exit While
+                    printInfo = _printQueue.Dequeue()
+                End SyncLock
                 Me.PrintSalesDocument(printInfo.PaperWidth, printInfo.PaperHeight, printInfo.PaperName, printInfo.MarginRight, printInfo.MarginLeft, printInfo.MarginTop, printInfo.MarginBottom, printInfo.Landscape, printInfo.Pages, printInfo.Printers, printInfo.ReportTemplateType, printInfo.PrinterHistoryID, printInfo.ReportName, printInfo.documentSourceTypeCode)
             End While
             _isPrintingQueue = False
