@@ -179,6 +179,8 @@ Public Class SalesDocumentPrinter
         Dim PrintSettings As New PrinterSettings
         Dim printerName As String
         Dim ValidPrinterFound As Boolean
+        'A printer's status changes (a pending job makes it not available), so read it afresh for each document.
+        _printerCollection = Nothing
         Try
             For Each printerName In printers
                 If ValidPrinter(printerName) Then
