@@ -196,6 +196,7 @@ Public Class SalesDocumentPrinter
 
         If ValidPrinterFound Then
             Dim unicode As New UnicodeEncoding()
+            If _pages IsNot Nothing Then _pages.ForEach(Sub(page) page.Dispose())
             _pages = New List(Of Image)()
             Try
                 Dim image As String
