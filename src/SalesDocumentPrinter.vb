@@ -74,10 +74,8 @@ Public Class SalesDocumentPrinter
     End Function
 
     Public Function PrintSalesDocument(ByVal paperWidth As Integer, ByVal paperHeight As Integer, ByVal paperName As String, ByVal marginRight As Integer, ByVal marginLeft As Integer, ByVal marginTop As Integer, ByVal marginBottom As Integer, ByVal landscape As Boolean, ByVal pages As String, ByVal printers As String, reportTemplateType As Integer, ByVal printHistoryID As String, ByVal reportName As String, Optional ByVal documentSourceTypeCode As Integer = 0) As String
-        Dim printerList() As String = New String(0) {}
-        printerList = Split(printers, Delimiter)
-        Dim pageList() As String = New String(0) {}
-        pageList = Split(pages, Delimiter)
+        Dim printerList() As String = Split(printers, Delimiter)
+        Dim pageList() As String = Split(pages, Delimiter)
         Dim paperSize As New PaperSize(paperName, paperWidth, paperHeight)
         Dim margins As New System.Drawing.Printing.Margins(marginLeft, marginRight, marginTop, marginBottom)
 
@@ -205,7 +203,6 @@ Public Class SalesDocumentPrinter
                         Case 0
                             Dim data As Byte() = unicode.GetBytes(image)
                             _pages.Add(New Metafile(New MemoryStream(data)))
-                            Exit Select
                         Case 1 'svg con quantize
                             Using svgStream As New MemoryStream()
                                 Using writer As New StreamWriter(svgStream)
@@ -213,13 +210,11 @@ Public Class SalesDocumentPrinter
                                     writer.Flush()
                                     svgStream.Position = 0
                                     Dim svg As SvgDocument = SvgDocument.Open(Of SvgDocument)(svgStream)
-                                    Dim dimensions As SizeF = svg.GetDimensions()
                                     Dim bitmap As Bitmap = svg.Draw()
                                     QuantizeBitmapAlpha(bitmap)
                                     _pages.Add(bitmap)
                                 End Using
                             End Using
-                            Exit Select
                         Case Else
                             Throw New NotImplementedException()
                     End Select
