@@ -36,7 +36,7 @@ Public Class SalesDocumentPrinter
         Public Property Pages As String
         Public Property Printers As String
         Public Property ReportTemplateType As Integer
-        Public Property PrinterHistoryID As String
+        Public Property PrintHistoryID As String
         Public Property ReportName As String
         Public Property documentSourceTypeCode As Integer
     End Class
@@ -133,7 +133,7 @@ Public Class SalesDocumentPrinter
         printInfo.Pages = pages
         printInfo.Printers = printers
         printInfo.ReportTemplateType = reportTemplateType
-        printInfo.PrinterHistoryID = printHistoryID
+        printInfo.PrintHistoryID = printHistoryID
         printInfo.ReportName = reportName
         printInfo.documentSourceTypeCode = documentSourceTypeCode
 
@@ -157,7 +157,7 @@ Public Class SalesDocumentPrinter
                     If _printQueue.Count = 0 Then Exit While
                     printInfo = _printQueue.Dequeue()
                 End SyncLock
-                Me.PrintSalesDocument(printInfo.PaperWidth, printInfo.PaperHeight, printInfo.PaperName, printInfo.MarginRight, printInfo.MarginLeft, printInfo.MarginTop, printInfo.MarginBottom, printInfo.Landscape, printInfo.Pages, printInfo.Printers, printInfo.ReportTemplateType, printInfo.PrinterHistoryID, printInfo.ReportName, printInfo.documentSourceTypeCode)
+                Me.PrintSalesDocument(printInfo.PaperWidth, printInfo.PaperHeight, printInfo.PaperName, printInfo.MarginRight, printInfo.MarginLeft, printInfo.MarginTop, printInfo.MarginBottom, printInfo.Landscape, printInfo.Pages, printInfo.Printers, printInfo.ReportTemplateType, printInfo.PrintHistoryID, printInfo.ReportName, printInfo.documentSourceTypeCode)
             End While
             _isPrintingQueue = False
         End SyncLock
@@ -197,16 +197,15 @@ Public Class SalesDocumentPrinter
             If _pages IsNot Nothing Then _pages.ForEach(Sub(page) page.Dispose())
             _pages = New List(Of Image)()
             Try
-                Dim image As String
-                For Each image In reportData
+                For Each page As String In reportData
                     Select Case documentSourceTypeCode
                         Case 0
-                            Dim data As Byte() = unicode.GetBytes(image)
+                            Dim data As Byte() = unicode.GetBytes(page)
                             _pages.Add(New Metafile(New MemoryStream(data)))
                         Case 1 'svg con quantize
                             Using svgStream As New MemoryStream()
                                 Using writer As New StreamWriter(svgStream)
-                                    writer.Write(image)
+                                    writer.Write(page)
                                     writer.Flush()
                                     svgStream.Position = 0
                                     Dim svg As SvgDocument = SvgDocument.Open(Of SvgDocument)(svgStream)
@@ -259,10 +258,10 @@ Public Class SalesDocumentPrinter
     End Function
 
     Private Sub PrintPage(ByVal sender As Object, ByVal e As PrintPageEventArgs)
-        Dim printPdf As Image = _pages.Item(_currentPage)
+        Dim page As Image = _pages.Item(_currentPage)
         _currentPage = _currentPage + 1
         e.Graphics.InterpolationMode = InterpolationMode.NearestNeighbor
-        e.Graphics.DrawImage(printPdf, e.PageBounds)
+        e.Graphics.DrawImage(page, e.PageBounds)
 
         'Check to see if there are other pages.
         If _currentPage < _pages.Count Then
@@ -275,8 +274,8 @@ Public Class SalesDocumentPrinter
 
     Private Sub QuantizeBitmapAlpha(ByRef bitmap As Bitmap, Optional threshold As Integer = 64)
         'lock bytes for writing  (faster than setpixel)
-        Dim bReadWrite As New Rectangle(0, 0, bitmap.Width, bitmap.Height)
-        Dim bitmapData As BitmapData = bitmap.LockBits(bReadWrite, ImageLockMode.ReadWrite, bitmap.PixelFormat)
+        Dim bounds As New Rectangle(0, 0, bitmap.Width, bitmap.Height)
+        Dim bitmapData As BitmapData = bitmap.LockBits(bounds, ImageLockMode.ReadWrite, bitmap.PixelFormat)
         Dim ptr As IntPtr = bitmapData.Scan0
         Dim bytes As Integer = Math.Abs(bitmapData.Stride) * bitmap.Height
         Dim ayData As Byte() = New Byte(bytes - 1) {}
