@@ -83,8 +83,8 @@ Public Class Workstation
 
         Try
             timer.Start()
-            Using oPrinter As ManagementObject = New ManagementObject("\\" & _machineName & "\root\cimv2", oGetOptions)
-                If (oPrinter Is Nothing OrElse oPrinter.SystemProperties Is Nothing) Then
+            Using oWorkstation As ManagementObject = New ManagementObject("\\" & _machineName & "\root\cimv2", oGetOptions)
+                If (oWorkstation Is Nothing OrElse oWorkstation.SystemProperties Is Nothing) Then
                     SetStatus(timer, WorkstationStatusCode.WorkstationUnreachable)
                 Else
                     SetStatus(timer, WorkstationStatusCode.Verified)
