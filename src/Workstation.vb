@@ -79,7 +79,7 @@ Public Class Workstation
     Private Sub bgWorkerWork()
         Dim timer As System.Timers.Timer = _timer
         Dim oGetOptions As ObjectGetOptions = New ObjectGetOptions
-        oGetOptions.Timeout = TimeSpan.FromSeconds(5)    'GetObject seems to ignore this.
+        oGetOptions.Timeout = TimeSpan.FromMilliseconds(TimeoutIntervalInMilliseconds)    'GetObject seems to ignore this.
 
         Try
             timer.Start()
