@@ -1,4 +1,4 @@
-''' <summary>The controls as the page creates them by ProgId; the WMI jobs run on the stand-in here.</summary>
+''' <summary>The controls as the page creates them by ProgId; the WMI calls run on the stand-in here.</summary>
 Public Class ControlTests
     Private Const ProgIdPrefix As String = "Eltelix.AppFx.Programming.WebShellWorkstation."
 

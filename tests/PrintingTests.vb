@@ -1,4 +1,4 @@
-''' <summary>Jobs 5 and 6: printing on the cups-pdf printers that .ci/run adds.</summary>
+''' <summary>Printing on the cups-pdf printers that .ci/run adds.</summary>
 Public Class PrintingTests
     Private Const Delimiter As String = "|,|"
     Private Const SvgPage As String = "<svg xmlns=""http://www.w3.org/2000/svg"" width=""85"" height=""110""><rect x=""10"" y=""10"" width=""50"" height=""50"" fill=""blue""/></svg>"
